@@ -171,7 +171,7 @@ Public Class CTBendFatigue
                        mElemGeomOD, mElemID, _
                        mElemSy, tmpDbl2, mElemA, _
                        mElemAs, mElemI, mElemJ, mElemG, _
-                       mElemMh, mElemYieldF, mDepth, _
+                       tmpDbl2, mElemYieldF, mDepth, _
                        mNodeWt, 0, tmpInt1, _
                        tmpInt2, 0, 0, tmpInt1, tmpInt2)
         'Setup friction factor
@@ -396,7 +396,7 @@ Public Class CTBendFatigue
                           mElemGeomOD, mElemID, _
                           mElemSy, tmpDbl2, mElemA, _
                           mElemAs, mElemI, mElemJ, mElemG, _
-                          mElemMh, mElemYieldF, mDepth, _
+                          tmpDbl2, mElemYieldF, mDepth, _
                           mNodeWt, 0, tmpInt1, _
                           tmpInt2, 0, 0, tmpInt1, tmpInt2)
                 .SetTheta(mNodeTheta)    'Assign the pipe node Theta (Note, this should ONLY be called after .SetupFEA is called

@@ -279,7 +279,7 @@ ExitLine:
         YcHCirc = CalcIncompHalfCircleYc2(h, ro, ri)
         SaPos = CalcAvgYieldSa(ro, ri, pi, po, Sy, Torque)
         SaNeg = CalcAvgYieldSa(ro, ri, pi, po, -Sy, Torque)
-        CalcMn = (SaPos - SaNeg) * (Ao - Ai) * YcHCirc / 2 / 12
+        CalcMn = (SaPos - SaNeg) * (Ao - Ai) * YcHCirc / 12
     End Function
 End Class
 
@@ -370,7 +370,7 @@ Public Class InstallerClass
     Public Overrides Sub Uninstall(ByVal savedState As System.Collections.IDictionary)
         ' Without saved state both the base uninstall and unregistering are skipped.
         If savedState Is Nothing Then
-            MsgBox("Error during uninstalling " + asmbly.FullName, MsgBoxStyle.Information, "Assembly Uninstall")
+            MsgBox("Error during uninstalling " + System.Reflection.Assembly.GetExecutingAssembly().FullName, MsgBoxStyle.Information, "Assembly Uninstall")
         Else
             MyBase.Uninstall(savedState)
 
