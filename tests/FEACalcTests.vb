@@ -7,14 +7,6 @@ Public Class FEACalcTests
         Return s
     End Function
 
-    Private Shared Function TotalWCF(ByVal s As FeaString) As Double
-        Dim Sum As Double
-        For Each w In s.WCF
-            Sum += w
-        Next
-        Return Sum
-    End Function
-
     <Fact>
     Public Sub CalcFEA_StringInHole()
         Dim s = Solved(New FeaString)
@@ -26,7 +18,7 @@ Public Class FEACalcTests
         Next
         Assert.InRange(s.Fx(0, 0), 0, 5760)
         Assert.Equal(0.0, s.Fea.Stretch(0))
-        Assert.True(TotalWCF(s) > 0)
+        Assert.True(s.WCF.Sum() > 0)
         Assert.Equal(24 * s.WCF(5) / 720, s.Fea.WCFperFt(5), 9)
     End Sub
 
@@ -75,18 +67,18 @@ Public Class FEACalcTests
         Assert.Equal(0, s.IntVars(5))
         ' The hole table is not read in a time step: the string hangs straight, off the wall.
         Assert.InRange(s.Fx(0, 0), s.Weight.Sum() - s.Weight(0) - 1, s.Weight.Sum() - s.Weight(0))
-        Assert.Equal(0.0, TotalWCF(s))
+        Assert.Equal(0.0, s.WCF.Sum())
     End Sub
 
     <Fact>
     Public Sub CalcFEA_TortuosityAddsWallContact()
-        Dim Plain = TotalWCF(Solved(New FeaString))
+        Dim Plain = Solved(New FeaString).WCF.Sum()
         Dim s As New FeaString
         s.Fea.IncludeTortuosity = True
         s.Fea.SetTortuosityInfo(1, {1000}, {1300}, {10}, {2})
         Solved(s)
         Assert.Equal(0, s.IntVars(5))
-        Assert.True(TotalWCF(s) > Plain + 1000)
+        Assert.True(s.WCF.Sum() > Plain + 1000)
     End Sub
 
     <Fact>
