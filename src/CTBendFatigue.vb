@@ -288,7 +288,7 @@ Public Class CTBendFatigue
         For i = 0 To mElemCnt - 1
             EI = mElemE(i) * mElemI(i)
             'The assumed residual curvature in the pipe prior to bending to the reel
-            EITi = IIf(mIniC > 0, mIniC - mElemMh(i) / EI, mElemMh(i) / EI)
+            EITi = IIf(mIniC > 0, mIniC - mElemMh(i) / EI, IIf(mIniC < 0, mIniC + mElemMh(i) / EI, 0))
             mElemM(i) = EI * mElemC(i)
             ' mElemM is passed by reference and comes back clipped to within +/-Mh.
             mElemResC(i) = CalcResCurvature(EITi, EI, mElemMh(i), mElemM(i))

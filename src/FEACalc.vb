@@ -1951,8 +1951,6 @@ Public Class FEACalc
             If Math.Abs((DeltaOD - CLOD) / CLOD) > maxerr Then
                 CLOD = DeltaOD
                 change = True
-            Else
-                change = False
             End If
 
             'Did the CLWCF change?
@@ -3337,7 +3335,7 @@ Public Class FEACalc
 
                 wcfElem = 4 * PI ^ 2 * adjAmplitude / (4 * PI ^ 2 * adjAmplitude ^ 2 + lambda ^ 2) 'wcf in lbs/in
                 wcfElem = wcfElem * 12        'wcf in lbs/ft
-                TortWCF = TortWCF + wcfElem * AxialForce * dL
+                TortWCF = TortWCF + wcfElem * Math.Abs(AxialForce) * dL
             End If
         Next
         CalcCapstanWCF = TortWCF

@@ -30,16 +30,19 @@ Public Module SharedFunctions
         Dim strtemp As String
         Dim i As Integer
         myFile = System.IO.File.AppendText("C:\ABC.txt")
-        If Not vData Is Nothing AndAlso UBound(vData) >= 0 Then
-            strtemp = CStr(vData(0))
-            For i = 1 To UBound(vData)
-                strtemp = strtemp + ",  " & CStr(vData(i))
-            Next
-            myFile.WriteLine(strtemp)
-        Else
-            myFile.WriteLine()
-        End If
-        myFile.Close()
+        Try
+            If Not vData Is Nothing AndAlso UBound(vData) >= 0 Then
+                strtemp = CStr(vData(0))
+                For i = 1 To UBound(vData)
+                    strtemp = strtemp + ",  " & CStr(vData(i))
+                Next
+                myFile.WriteLine(strtemp)
+            Else
+                myFile.WriteLine()
+            End If
+        Finally
+            myFile.Close()
+        End Try
     End Sub
 
 End Module

@@ -28,6 +28,9 @@ Public Class CTBendFatigueTests
         Dim ErrCode As Short
         ' The hinge moments read by Calculate are the ones from the pressure and then the end load.
         Assert.Equal(Bend.CalcHingeMoment(Od / 2, Id / 2, Sy, Pi) / 12, Bend.HingeMoment_ft_lb(0), 6)
+        ' Straight tubing with no initial curvature keeps no residual curvature.
+        Bend.SetIniCurvature(0)
+        Assert.All(Bend.ResCurvature_per_ft, Sub(v) Assert.Equal(0.0, v))
         Bend.SetFEAInfo(0, 0.01, 1000, 50, 3, FixDOF)
         Bend.SetHoleData(3, HoleData)
         Bend.SetFOE(-2000)

@@ -72,13 +72,19 @@ Public Class FEACalcTests
 
     <Fact>
     Public Sub CalcFEA_TortuosityAddsWallContact()
-        Dim Plain = Solved(New FeaString).WCF.Sum()
-        Dim s As New FeaString
-        s.Fea.IncludeTortuosity = True
-        s.Fea.SetTortuosityInfo(1, {1000}, {1300}, {10}, {2})
-        Solved(s)
-        Assert.Equal(0, s.IntVars(5))
-        Assert.True(s.WCF.Sum() > Plain + 1000)
+        ' Bottom load and tortuosity period: hanging in tension, and pushed into compression.
+        For Each c In {New Double() {0, 10}, New Double() {-20000, 100}}
+            Dim p As New FeaString
+            p.RlApplied(0, 10) = c(0)
+            Dim Plain = Solved(p).WCF.Sum()
+            Dim s As New FeaString
+            s.RlApplied(0, 10) = c(0)
+            s.Fea.IncludeTortuosity = True
+            s.Fea.SetTortuosityInfo(1, {1000}, {1300}, {c(1)}, {2})
+            Solved(s)
+            Assert.Equal(0, s.IntVars(5))
+            Assert.True(s.WCF.Sum() > Plain + 1000)
+        Next
     End Sub
 
     <Fact>
