@@ -39,8 +39,8 @@ Public Class CTBendFatigue
     Private mElemMuTanFactor() As Double        'Transverse Dynamic Friction factor "μ"
     Private mHoleDataCnt As Integer             'Size of the Hole Data table
     Private mHoleData(,) As Double              'Hole data table
-    Private mElemTheta() As Double              'Element Theta (radians)
-    Private mElemGamma() As Double              'Element Gamma (radians)
+    Private mElemTheta() As Double              'Element Theta (degrees)
+    Private mElemGamma() As Double              'Element Gamma (degrees)
     Private mNodeTheta() As Double              'Theta at each node
     Private mNodeGamma() As Double              'Gamma at each node
     Private mPi() As Double                     'Internal Pres. (psi)
@@ -280,7 +280,7 @@ Public Class CTBendFatigue
     Public Sub SetIniCurvature(ByVal rads_per_inch As Double)
         Dim i As Integer
         Dim EI As Double
-        Dim EITi As Double
+        Dim IniResC As Double
 
         'NOTE: This method only used when the pipe is NOT stacked in the reel before bending to another reel
         'First, assume there's no stress prior to bending over the reel.  Note that if the pipe is stacked and there are IniResCurvature(), this part of the procedure is not required
@@ -288,10 +288,10 @@ Public Class CTBendFatigue
         For i = 0 To mElemCnt - 1
             EI = mElemE(i) * mElemI(i)
             'The assumed residual curvature in the pipe prior to bending to the reel
-            EITi = IIf(mIniC > 0, mIniC - mElemMh(i) / EI, IIf(mIniC < 0, mIniC + mElemMh(i) / EI, 0))
+            IniResC = IIf(mIniC > 0, mIniC - mElemMh(i) / EI, IIf(mIniC < 0, mIniC + mElemMh(i) / EI, 0))
             mElemM(i) = EI * mElemC(i)
             ' mElemM is passed by reference and comes back clipped to within +/-Mh.
-            mElemResC(i) = CalcResCurvature(EITi, EI, mElemMh(i), mElemM(i))
+            mElemResC(i) = CalcResCurvature(IniResC, EI, mElemMh(i), mElemM(i))
         Next i
     End Sub
     Public Sub SetResCurvature(ByRef rads_per_ft() As Double)
@@ -317,15 +317,13 @@ Public Class CTBendFatigue
         '   It is returned as the output moment.  I.E. If -Mh <= M_N <= +Mh then Mr_n = M_n, else Mr_n = Mh continued bending
         '   The function returns the Residual Curvature if the pipe is in the plastic region
 
-        Dim elasticEI As Double         'The elasto-plastic EI when the hinge moment is exceeded
-        Dim elasticM As Double          'The elasto- plastic Moment when the hinge moment is exceeded
+        Dim residualM As Double         'The moment carried by the previous residual curvature
         Dim tmpM As Double              'Temporary Momemnt used to test if pipe is loaded beyond the Hinge Moment
         Dim resCurvature As Double      'The residual curvature
 
-        ' This is the moment carried by the previous residual curvature, not an EI value.
-        elasticEI = EI * PrevResCurvature
+        residualM = EI * PrevResCurvature
         'curMoment is the final moment with the Elastic Modulus before the final convergence is reached
-        tmpM = CurMoment - elasticEI
+        tmpM = CurMoment - residualM
         resCurvature = PrevResCurvature
         ' Example: EI 1e6, previous residual 0, CurMoment 1500, Mh 1000 gives residual 0.0005
         ' rad/in, and CurMoment is returned as 1000.
@@ -353,13 +351,12 @@ Public Class CTBendFatigue
         ' last value: -1, or the solver's code.
         On Error GoTo L1
         Dim i As Integer
-        Dim CurJoint(mElemCnt - 1) As Double               'Initial Theta between the nodes passed to the solver
-        Dim PrevJoint(mElemCnt - 1) As Double              'Initial Gamma between the nodes passed to the solver
+        Dim BendAngle(mElemCnt - 1) As Double              'Initial Theta between the nodes passed to the solver
+        Dim BendDirection(mElemCnt - 1) As Double          'Initial Gamma between the nodes passed to the solver
         Dim RgApplied(5, mNodeCnt - 1) As Double           'Array of applied external loads
         Dim RnLateral(mNodeCnt - 1) As Double              'Reaction array used only to avoid pass-by-ref errors by the solver
-        Dim Theta_rad(mNodeCnt - 1) As Double              'Theta at the Nth node from the last iteration
-        Dim Gamma_rad(mNodeCnt - 1) As Double              'Gamma at the Nth node returned from the solver
-        Dim sum(mNodeCnt - 1) As Double
+        Dim Theta_Last(mNodeCnt - 1) As Double             'Theta at the Nth node from the last iteration
+        Dim Gamma_deg(mNodeCnt - 1) As Double              'Gamma at the Nth node returned from the solver
         Dim Spr(1, mNodeCnt - 1) As Double             'Axial (Element 0) and Circumferential (Element 1) springs.  [Nth spring element, Node]
         Dim dRStaticWts(mNodeCnt - 1) As Double            'Delta Reaction due to static node weight at fixed nodes
         Dim dRStaticNodeBuoy(mNodeCnt - 1) As Double       'Delta Force due to static node boyancy that's normal to the pipe axis
@@ -371,7 +368,7 @@ Public Class CTBendFatigue
         Dim RuABM(11, mElemCnt - 1, 2) As Double   'An array of moment loads
         Dim dX(mNodeCnt * 6 - 1) As Double                 'Changes in displacement of all DOF, ie matrix [(NodeCnt x 6) x 1]
         Dim Rr(mNodeCnt - 1) As Double                     'The resultant external load at the Nth node
-        Dim a As Double                                    'temp values only
+        Dim EI As Double                                   'Elastic modulus times the element inertia
         Dim ElemC_Last(mElemCnt - 1) As Double             'Elem curvature (rad/in) from last iteration
         Dim ElemM_Last(mElemCnt - 1) As Double             'Elem moment (in-lb) from last iteration
         Dim ElemResC_Last(mElemCnt - 1) As Double          'Elem residual curvature (rad/in) from last iteration
@@ -405,11 +402,11 @@ Public Class CTBendFatigue
                     ' Converts residual curvature into a joint angle in degrees over the element
                     ' length. Example: 0.001 rad/in over 12 length units gives 0.001*57.2958*12 =
                     ' 0.69 deg.
-                    CurJoint(i) = mElemResC(i) / DegToRad * mElemL(i)   'Init. Theta between the nodes (descent negative)
-                    PrevJoint(i) = 180          'Init. Gamma between the nodes
+                    BendAngle(i) = mElemResC(i) / DegToRad * mElemL(i)   'Init. Theta between the nodes (descent negative)
+                    BendDirection(i) = 180          'Init. Gamma between the nodes
                 Next i
                 .CalcFEA(mElemCnt, mRealVars, mIntVars, mElemE, mElemL, mElemBSRF, mElemGeomOD, _
-                        mElemMuAxFactor, mElemMuTanFactor, CurJoint, PrevJoint, _
+                        mElemMuAxFactor, mElemMuTanFactor, BendAngle, BendDirection, _
                         mElemMass, mElemA, mElemAs, mElemI, mElemJ, mElemG, _
                         mElemMh, mElemYieldF, tmpDbl2, tmpDbl2, mFixDOF, RnLateral, _
                         mRlApplied, mDepth, mNodeWt, dRStaticWts, dRStaticNodeBuoy, _
@@ -421,10 +418,10 @@ Public Class CTBendFatigue
                 ' False, and arrays keep the values from the last completed pass.
                 ErrCode = mIntVars(5)
                 If ErrCode <> 0 Then Exit Function
-                ' Replaces mNodeTheta with the solver's array. Theta_rad still holds the previous
+                ' Replaces mNodeTheta with the solver's array. Theta_Last still holds the previous
                 ' pass for the comparison below.
                 mNodeTheta = .Theta       '++ Return the Theta from .CalcFEA()
-                Gamma_rad = .Gamma        '++ Return the Gamma from .CalcFEA()
+                Gamma_deg = .Gamma        '++ Return the Gamma from .CalcFEA()
 
             End With
 
@@ -436,7 +433,7 @@ Public Class CTBendFatigue
                 ElemC_Last(i) = mElemC(i)
                 ElemM_Last(i) = mElemM(i)
                 ElemResC_Last(i) = mElemResC(i)
-                a = mElemE(i) * mElemI(i)
+                EI = mElemE(i) * mElemI(i)
                 mElemC(i) = (mNodeTheta(i + 1) - mNodeTheta(i)) * DegToRad          '++ Theta difference between the nodes
                 ' Depth change is in feet, hence the factor of 12. The minus sign makes descending
                 ' angle positive curvature. Equal node depths divide by zero.
@@ -445,10 +442,10 @@ Public Class CTBendFatigue
                 ' nothing is capped.
                 If mElemC(i) > 1 / mReelR Then mElemC(i) = 1 / mReelR     '++ Changed on 5.11.2009.  Use Curvature on the tangent foot
                 'Get the Moment.  If it is less the the hinge moment then return it as mElemM().  Otherwise, reduce the momemnt to the hinge moment constraint
-                mElemM(i) = a * mElemC(i)
+                mElemM(i) = EI * mElemC(i)
                 ' Residual curvature builds on the previous pass's value. mElemM is overwritten
                 ' with the clipped moment.
-                mElemResC(i) = CalcResCurvature(ElemResC_Last(i), a, mElemMh(i), mElemM(i))
+                mElemResC(i) = CalcResCurvature(ElemResC_Last(i), EI, mElemMh(i), mElemM(i))
             Next i
             mNodeFx(mNodeCnt - 1) = Spr(0, mNodeCnt - 1)
 
@@ -456,13 +453,13 @@ Public Class CTBendFatigue
             If mIterCnt > 0 Then
                 mUpdateVal = 0
                 For i = 0 To mNodeCnt - 1
-                    mUpdateVal = mUpdateVal + (mNodeTheta(i) - Theta_rad(i)) ^ 2
+                    mUpdateVal = mUpdateVal + (mNodeTheta(i) - Theta_Last(i)) ^ 2
                 Next i
                 mUpdateVal = Sqrt(mUpdateVal)
             End If
             'Save the last Theta
             For i = 0 To mNodeCnt - 1
-                Theta_rad(i) = mNodeTheta(i)
+                Theta_Last(i) = mNodeTheta(i)
             Next i
             'Move on to the next iteration
             mIterCnt = mIterCnt + 1
