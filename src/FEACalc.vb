@@ -498,7 +498,7 @@ Public Class FEACalc
         Dim SRF As Double
         Dim TanMuVelRatio() As Double       'Tangential friction factor per node including speed effects
         Dim HoleDummy As Double
-        Dim ErrQQ As Double
+        Dim NodeErr As Double
         Dim ElChanged As Boolean
         Dim ElemChanged As Boolean          'Flag indicating changes to BSRF or KYZL array
         Dim KJChanged As Boolean
@@ -987,11 +987,11 @@ Public Class FEACalc
                     Exit For
                 End If
                 If Math.Abs(Fx(0, ii)) > 10000.0# Then
-                    ErrQQ = Math.Abs((Fx(0, ii) - Fx0(ii)) / Fx0(ii))
-                    If ErrQQ > ErrRatio Then ErrRatio = ErrQQ
+                    NodeErr = Math.Abs((Fx(0, ii) - Fx0(ii)) / Fx0(ii))
+                    If NodeErr > ErrRatio Then ErrRatio = NodeErr
                 Else
-                    ErrQQ = Math.Abs(Fx(0, ii) - Fx0(ii))
-                    If ErrQQ > Ferrmax Then Ferrmax = ErrQQ
+                    NodeErr = Math.Abs(Fx(0, ii) - Fx0(ii))
+                    If NodeErr > Ferrmax Then Ferrmax = NodeErr
                 End If
             Next ii
 
@@ -1214,7 +1214,7 @@ Public Class FEACalc
         Dim i As Integer
         Dim ValidData As Boolean = True     'Check for valid data
         Dim err As System.DivideByZeroException
-        Dim k1 As Integer
+        Dim Descending As Integer
         Dim DGammaAlt As Double
         Dim ThetaHTAlt As Double
 
@@ -1226,11 +1226,11 @@ Public Class FEACalc
         ThetaHT = 0
         For i = 0 To nHolePts - 1
             If i < nHolePts - 1 AndAlso HoleData(i, 0) > HoleData(i + 1, 0) Then
-                k1 = 1
+                Descending = 1
             Else
-                k1 = 0
+                Descending = 0
             End If
-            If k1 Or HoleData(i, 1) <= 0 Then
+            If Descending Or HoleData(i, 1) <= 0 Then
                 ValidData = False
                 Exit For
             End If
@@ -1397,7 +1397,7 @@ Public Class FEACalc
                                 ByRef DeStabOffset As Double, ByRef dynamic As Integer, ByRef Rdyn(,) As Double)
 
         Dim i As Integer, j As Integer, xtranspose As Integer, ij As Integer
-        Dim dFx, angvel, Fange As Double
+        Dim angvel, Fange As Double
         Dim Rl(11, nElem - 1) As Double   'Matrix of applied forces in element coordinates
 
         'DeStabForce is destabilizing force vector including torque at the bit
@@ -1437,22 +1437,21 @@ Public Class FEACalc
             Next
 
             'The borehole lateral reaction then is being transferred to the two closest nodes.
-            dFx = BHARadius(i)
             If i = 0 Then
                 Rl(0, i) = Rl(0, i) + FaWCF(i)
-                Rl(3, i) = Rl(3, i) + FtWCF(i) * dFx
+                Rl(3, i) = Rl(3, i) + FtWCF(i) * BHARadius(i)
                 Rl(6, i) = Rl(6, i) + FaWCF(i + 1) / 2
-                Rl(9, i) = Rl(9, i) + FtWCF(i + 1) / 2 * dFx
+                Rl(9, i) = Rl(9, i) + FtWCF(i + 1) / 2 * BHARadius(i)
             ElseIf i = nElem - 1 Then
                 Rl(0, i) = Rl(0, i) + FaWCF(i) / 2
-                Rl(3, i) = Rl(3, i) + FtWCF(i) / 2 * dFx
+                Rl(3, i) = Rl(3, i) + FtWCF(i) / 2 * BHARadius(i)
                 Rl(6, i) = Rl(6, i) + FaWCF(i + 1)
-                Rl(9, i) = Rl(9, i) + FtWCF(i + 1) * dFx
+                Rl(9, i) = Rl(9, i) + FtWCF(i + 1) * BHARadius(i)
             Else
                 Rl(0, i) = Rl(0, i) + FaWCF(i) / 2
-                Rl(3, i) = Rl(3, i) + FtWCF(i) / 2 * dFx
+                Rl(3, i) = Rl(3, i) + FtWCF(i) / 2 * BHARadius(i)
                 Rl(6, i) = Rl(6, i) + FaWCF(i + 1) / 2
-                Rl(9, i) = Rl(9, i) + FtWCF(i + 1) / 2 * dFx
+                Rl(9, i) = Rl(9, i) + FtWCF(i + 1) / 2 * BHARadius(i)
             End If
 
             If dynamic = 1 Then
@@ -1631,17 +1630,17 @@ Public Class FEACalc
                               ByRef BSRF As Double, ByRef Fa As Double, ByRef ne As Integer, ByRef nElem As Integer,
                               ByRef it As Integer, ByRef dynamic As Integer)
 
-        Dim CosTheta As Double, SinTheta As Double
-        Dim NoInitT As Boolean
-        Dim AbsIzy As Double, AbsIyz As Double, delta2 As Double, JxE As Double, e2 As Double
-        Dim rsigma As Double
+        Dim ThetaRad As Double, GammaRad As Double
+        Dim IncludeShear As Boolean
+        Dim EIz As Double, EIy As Double, TorsionStiffness As Double, AxialStiffness As Double, EndShare As Double
+        Dim StartShare As Double
         Dim Kfix As Double
         Dim i As Integer, j As Integer, k As Integer
         Dim Kprime(11, 11) As Double
 
         Dim err As System.DivideByZeroException
 
-        NoInitT = True
+        IncludeShear = True
         err = New System.DivideByZeroException("Division by zero in BeamElement: Length is 0")
 
         For i = 0 To 11
@@ -1654,18 +1653,18 @@ Public Class FEACalc
         Next
 
         'Axial terms of the Kl array
-        JxE = E * A / L * SRF
-        delta2 = G * J2 / L
+        AxialStiffness = E * A / L * SRF
+        TorsionStiffness = G * J2 / L
         If L = 0 Then
             Throw err
         Else
-            AbsIzy = E * Iz * BSRF
-            AbsIyz = E * Iy * BSRF
+            EIz = E * Iz * BSRF
+            EIy = E * Iy * BSRF
             Try
-                Kvalues(NoInitT, L, G, ASy, AbsIyz, Fa, Kl(ne, 2, 2), Kl(ne, 4, 2), Kl(ne, 8, 2), Kl(ne, 10, 2), _
+                Kvalues(IncludeShear, L, G, ASy, EIy, Fa, Kl(ne, 2, 2), Kl(ne, 4, 2), Kl(ne, 8, 2), Kl(ne, 10, 2), _
                         Kl(ne, 4, 4), Kl(ne, 8, 4), Kl(ne, 10, 4), Kl(ne, 8, 8), Kl(ne, 10, 8), Kl(ne, 10, 10))
                 If Iz <> Iy Then
-                    Kvalues(NoInitT, L, G, ASz, AbsIzy, Fa, Kl(ne, 1, 1), Kl(ne, 5, 1), Kl(ne, 7, 1), Kl(ne, 11, 1), _
+                    Kvalues(IncludeShear, L, G, ASz, EIz, Fa, Kl(ne, 1, 1), Kl(ne, 5, 1), Kl(ne, 7, 1), Kl(ne, 11, 1), _
                             Kl(ne, 5, 5), Kl(ne, 7, 5), Kl(ne, 11, 5), Kl(ne, 7, 7), Kl(ne, 11, 7), Kl(ne, 11, 11))
                 Else
                     'Symmetric cross section: the terms of the second bending plane equal those of the first
@@ -1690,12 +1689,12 @@ Public Class FEACalc
             Kl(ne, 11, 7) = -Kl(ne, 11, 7)
 
 
-            Kl(ne, 0, 0) = JxE
-            Kl(ne, 3, 3) = delta2
-            Kl(ne, 6, 6) = JxE
-            Kl(ne, 9, 9) = delta2
-            Kl(ne, 6, 0) = -JxE
-            Kl(ne, 9, 3) = -delta2
+            Kl(ne, 0, 0) = AxialStiffness
+            Kl(ne, 3, 3) = TorsionStiffness
+            Kl(ne, 6, 6) = AxialStiffness
+            Kl(ne, 9, 9) = TorsionStiffness
+            Kl(ne, 6, 0) = -AxialStiffness
+            Kl(ne, 9, 3) = -TorsionStiffness
 
         End If
 
@@ -1718,30 +1717,30 @@ Public Class FEACalc
         'Transformation from local coord to global coord
         'T matrix calculation is done for the first loop
         If it = 1 Then
-            CosTheta = Theta * DegToRad
-            SinTheta = Gamma * DegToRad
+            ThetaRad = Theta * DegToRad
+            GammaRad = Gamma * DegToRad
 
-            If Math.Abs(SinTheta) < 0.000000000001 Then
-                SinTheta = 0
-            ElseIf Math.Abs(SinTheta - PI) < 0.000000000001 Then
-                SinTheta = PI
-            ElseIf Math.Abs(SinTheta + PI) < 0.000000000001 Then
-                SinTheta = PI
-            ElseIf Math.Abs(SinTheta - PI / 2) < 0.000000000001 Then
-                SinTheta = PI / 2
-            ElseIf Math.Abs(SinTheta + PI / 2) < 0.000000000001 Then
-                SinTheta = -PI / 2
+            If Math.Abs(GammaRad) < 0.000000000001 Then
+                GammaRad = 0
+            ElseIf Math.Abs(GammaRad - PI) < 0.000000000001 Then
+                GammaRad = PI
+            ElseIf Math.Abs(GammaRad + PI) < 0.000000000001 Then
+                GammaRad = PI
+            ElseIf Math.Abs(GammaRad - PI / 2) < 0.000000000001 Then
+                GammaRad = PI / 2
+            ElseIf Math.Abs(GammaRad + PI / 2) < 0.000000000001 Then
+                GammaRad = -PI / 2
             End If
 
-            T(ne, 0, 0) = Math.Cos(CosTheta)
-            T(ne, 0, 1) = -Math.Sin(CosTheta)
+            T(ne, 0, 0) = Math.Cos(ThetaRad)
+            T(ne, 0, 1) = -Math.Sin(ThetaRad)
             T(ne, 0, 2) = 0
-            T(ne, 1, 0) = Math.Sin(CosTheta) * Math.Cos(SinTheta) * Math.Sign(Math.Cos(SinTheta))
-            T(ne, 1, 1) = Math.Cos(CosTheta) * Math.Cos(SinTheta) * Math.Sign(Math.Cos(SinTheta))
-            T(ne, 1, 2) = -Math.Sin(SinTheta) * Math.Sign(Math.Sin(SinTheta))
-            T(ne, 2, 0) = Math.Sin(CosTheta) * Math.Sin(SinTheta) * Math.Sign(Math.Sin(SinTheta))
-            T(ne, 2, 1) = Math.Cos(CosTheta) * Math.Sin(SinTheta) * Math.Sign(Math.Sin(SinTheta))
-            T(ne, 2, 2) = Math.Cos(SinTheta) * Math.Sign(Math.Cos(SinTheta))
+            T(ne, 1, 0) = Math.Sin(ThetaRad) * Math.Cos(GammaRad) * Math.Sign(Math.Cos(GammaRad))
+            T(ne, 1, 1) = Math.Cos(ThetaRad) * Math.Cos(GammaRad) * Math.Sign(Math.Cos(GammaRad))
+            T(ne, 1, 2) = -Math.Sin(GammaRad) * Math.Sign(Math.Sin(GammaRad))
+            T(ne, 2, 0) = Math.Sin(ThetaRad) * Math.Sin(GammaRad) * Math.Sign(Math.Sin(GammaRad))
+            T(ne, 2, 1) = Math.Cos(ThetaRad) * Math.Sin(GammaRad) * Math.Sign(Math.Sin(GammaRad))
+            T(ne, 2, 2) = Math.Cos(GammaRad) * Math.Sign(Math.Cos(GammaRad))
             'torsional terms
             T(ne, 3, 3) = 1
             T(ne, 4, 4) = 1
@@ -1781,15 +1780,15 @@ Public Class FEACalc
         End If
 
         If ne = 0 Then
-            rsigma = 1
+            StartShare = 1
         Else
-            rsigma = 0.5
+            StartShare = 0.5
         End If
 
         If ne = nElem - 1 Then
-            e2 = 1
+            EndShare = 1
         Else
-            e2 = 0.5
+            EndShare = 0.5
         End If
 
         For j = 0 To 11
@@ -1799,9 +1798,9 @@ Public Class FEACalc
                     'Fixed degrees of freedom of the two terminal elements
                     If j = i Then
                         If i <= 5 Then
-                            If FixDOF(i, ne) > 0 Then Kfix = FixDOF(i, ne) * rsigma
+                            If FixDOF(i, ne) > 0 Then Kfix = FixDOF(i, ne) * StartShare
                         ElseIf FixDOF(i - 6, ne + 1) > 0 Then
-                            Kfix = FixDOF(i - 6, ne + 1) * e2
+                            Kfix = FixDOF(i - 6, ne + 1) * EndShare
                         End If
                     End If
                     Kprime(j, k) = Kprime(j, k) + (Kl(ne, j, i) + Kfix) * T(ne, k, i)
@@ -1815,10 +1814,10 @@ Public Class FEACalc
                     If j = i Then
                         If i <= 5 Then
                             If FixDOF(i, ne) < 0 Then
-                                Kfix = Khold * rsigma
+                                Kfix = Khold * StartShare
                             End If
                         ElseIf FixDOF(i - 6, ne + 1) < 0 Then
-                            Kfix = Khold * e2
+                            Kfix = Khold * EndShare
                         End If
                     End If
                     Kg(ne, j, k) = Kg(ne, j, k) + (T(ne, j, i) * Kprime(i, k) + Kfix)
@@ -2093,8 +2092,8 @@ Public Class FEACalc
         Dim err As System.DivideByZeroException
         Dim RPMavg As Double
         Dim angdiff As Double
-        Dim angvel As Double
-        Dim Fange As Double
+        Dim PhiPrev As Double
+        Dim RDLprev As Double
         Dim vsx As Double
         Dim vsy As Double
         Dim VTotal As Double
@@ -2151,14 +2150,14 @@ Public Class FEACalc
             If dt = 0 Then Throw err
         End If
         If dynamic = 1 Then
-            Fange = Math.Sqrt(rd(1, 1) ^ 2 + rd(2, 1) ^ 2)
-            If Fange > 0 Then
-                angvel = Math.Acos(-rd(1, 1) / Fange)
-                If rd(2, 1) < 0 Then angvel = -angvel
+            RDLprev = Math.Sqrt(rd(1, 1) ^ 2 + rd(2, 1) ^ 2)
+            If RDLprev > 0 Then
+                PhiPrev = Math.Acos(-rd(1, 1) / RDLprev)
+                If rd(2, 1) < 0 Then PhiPrev = -PhiPrev
             Else
-                angvel = 0
+                PhiPrev = 0
             End If
-            angdiff = Phi - angvel
+            angdiff = Phi - PhiPrev
             If angdiff > Pi Then
                 angdiff = -(2 * Pi - angdiff)
             ElseIf angdiff < -Pi Then
@@ -2872,7 +2871,7 @@ Public Class FEACalc
         Dim ForceSum As Double
         Dim Wx As Double
         Dim BuckWCFelem As Double
-        Dim twoloop As Integer
+        Dim passNum As Integer
 
         Dim RymTemp(nNodes - 1) As Double
         ReDim mFaWCF(nNodes - 1)
@@ -2906,7 +2905,7 @@ Public Class FEACalc
 
         mFaWCF(nNodes - 1) = -RymTemp(nNodes - 1) * Vmx
 
-        For twoloop = 1 To 5 ' Iterative loops
+        For passNum = 1 To 5 ' Iterative loops
 
             ReDim RymTemp(nNodes - 1)
 
@@ -2925,7 +2924,7 @@ Public Class FEACalc
                 Else
                     Wx = (Weight(ie) + Weight(ie + 1)) / 2 * Math.Cos(ThetaAvg * DegToRadExact)
                 End If
-                If twoloop = 1 Then Fx(0, ie) = Fx(0, ie + 1) + Wx
+                If passNum = 1 Then Fx(0, ie) = Fx(0, ie + 1) + Wx
 
                 Fy_fw = (Fx(0, ie) + Fx(0, ie + 1)) / 2 * Math.Sin(DeltaTheta * DegToRadExact)
                 Fz_fw = (Fx(0, ie) + Fx(0, ie + 1)) / 2 * Math.Sin(DeltaGamma * DegToRadExact) * Math.Sin(ThetaAvg * DegToRadExact)
@@ -3154,23 +3153,23 @@ Public Class FEACalc
     Protected Sub CalcElementAngles1(ByVal Theta1 As Double, ByVal Theta2 As Double, ByVal Gamma1 As Double, ByVal Gamma2 As Double, _
                                         ByRef DTheta As Double, ByRef DGamma As Double, ByRef DGammaEff As Double, _
                                         ByRef ThetaAvg As Double, ByRef GammaAvg As Double)
-        Dim RetTheta As Double
-        Dim RetGamma As Double
+        Dim RetTheta1 As Double
+        Dim RetTheta2 As Double
 
         If Gamma1 = 90 Then
-            RetTheta = Theta1
+            RetTheta1 = Theta1
         ElseIf Gamma1 = -90 Or Gamma1 = 270 Then
-            RetTheta = -Theta1
+            RetTheta1 = -Theta1
         Else
-            RetTheta = Theta1 * Math.Sign(Math.Cos(Gamma1 * DegToRad))
+            RetTheta1 = Theta1 * Math.Sign(Math.Cos(Gamma1 * DegToRad))
         End If
         DGamma = Gamma2 - Gamma1
-        RetGamma = Theta2 * Math.Sign(RetTheta) * Math.Sign(Math.Cos(DGamma * DegToRad))
-        If Math.Abs(RetTheta) < 0.001 Then RetTheta = 0
-        If Math.Abs(RetGamma) < 0.001 Then RetGamma = 0
+        RetTheta2 = Theta2 * Math.Sign(RetTheta1) * Math.Sign(Math.Cos(DGamma * DegToRad))
+        If Math.Abs(RetTheta1) < 0.001 Then RetTheta1 = 0
+        If Math.Abs(RetTheta2) < 0.001 Then RetTheta2 = 0
 
-        DTheta = RetGamma - RetTheta
-        ThetaAvg = Math.Abs(RetTheta + RetGamma) / 2
+        DTheta = RetTheta2 - RetTheta1
+        ThetaAvg = Math.Abs(RetTheta1 + RetTheta2) / 2
 
         If DGamma <> 0 AndAlso (Math.Abs(DGamma Mod 180) <= 0 Or Math.Abs(Math.Abs(DGamma Mod 180) - 180) <= 0) Then
             DGammaEff = 0
@@ -3190,8 +3189,8 @@ Public Class FEACalc
     Protected Sub CalcElementAngles2(ByVal Theta1 As Double, ByVal Theta2 As Double, ByVal Gamma1 As Double, ByVal Gamma2 As Double, _
                                             ByRef DTheta As Double, ByRef DGamma As Double, ByRef DGammaEff As Double, _
                                             ByRef ThetaAvg As Double, ByRef GammaAvg As Double)
-        Dim RetTheta As Double
-        Dim RetGamma As Double
+        Dim RetTheta1 As Double
+        Dim RetTheta2 As Double
 
         'Calculate the change in gamma, but limit it to 180 degrees
         DGamma = Gamma2 - Gamma1
@@ -3202,15 +3201,15 @@ Public Class FEACalc
         End If
 
         'Use Theta as given in all cases except when the behind loop case is present.
-        RetTheta = Theta1
-        RetGamma = Theta2
-        DTheta = RetGamma - RetTheta
-        ThetaAvg = Math.Abs(RetTheta + RetGamma) / 2
+        RetTheta1 = Theta1
+        RetTheta2 = Theta2
+        DTheta = RetTheta2 - RetTheta1
+        ThetaAvg = Math.Abs(RetTheta1 + RetTheta2) / 2
 
         If DGamma <> 0 AndAlso (Math.Abs(DGamma Mod 180) <= 0 Or _
             Math.Abs(Math.Abs(DGamma Mod 180) - 180) <= 0) Then
-            DTheta = RetGamma + RetTheta
-            ThetaAvg = Math.Abs(RetTheta - RetGamma) / 2
+            DTheta = RetTheta2 + RetTheta1
+            ThetaAvg = Math.Abs(RetTheta1 - RetTheta2) / 2
             DGammaEff = 0
             GammaAvg = Gamma1
         ElseIf Math.Cos(DGamma * DegToRad) < 0 Then
@@ -3272,20 +3271,20 @@ Public Class FEACalc
                                         ByRef DTheta As Double, ByRef DGamma As Double, ByRef DGammaEff As Double, _
                                         ByRef ThetaAvg As Double, ByRef GammaAvg As Double)
         'Calculate the change in gamma, but limit it to 180 degrees
-        Dim dPhi As Double  'Gamma
-        dPhi = Gamma2
+        Dim gamma2temp As Double
+        gamma2temp = Gamma2
         Dim gamma1temp As Double = Gamma1
-        If dPhi - gamma1temp >= 180 Then
-            dPhi = dPhi - 360
+        If gamma2temp - gamma1temp >= 180 Then
+            gamma2temp = gamma2temp - 360
         End If
-        If dPhi - gamma1temp <= -180 Then
-            dPhi = dPhi + 360
+        If gamma2temp - gamma1temp <= -180 Then
+            gamma2temp = gamma2temp + 360
         End If
-        DGamma = dPhi - gamma1temp
+        DGamma = gamma2temp - gamma1temp
 
         DTheta = (Theta2 * Math.Sign(Math.Cos(DGamma * DegToRad)) - Theta1) * Math.Sign(Math.Cos(gamma1temp * DegToRad))
         ThetaAvg = Math.Abs(Theta2 * Math.Sign(Math.Cos(DGamma * DegToRad)) + Theta1) / 2
-        GammaAvg = (gamma1temp + dPhi) / 2
+        GammaAvg = (gamma1temp + gamma2temp) / 2
         If Math.Abs(Math.Abs(DGamma) - 180) < 0.001 Then DGamma = 0
         DGammaEff = DGamma * Math.Sin(ThetaAvg * DegToRad)
     End Sub
