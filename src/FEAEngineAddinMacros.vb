@@ -12,13 +12,9 @@ Public Class HingeMoment
                                         Optional ByVal po As Double = 0,
                                         Optional ByVal AxialForce As Double = 0,
                                         Optional ByVal Torque As Double = 0) As Double
-        Dim Ao As Double
-        Dim Ai As Double
         Dim Sa As Double
         Dim HingeMom As Double
-        Dim h As Double
         Dim YcHCirc As Double
-        Dim YcAtH As Double
         Dim MYieldAtIndYieldSa As Double
         Dim MminusYldAtIndYieldSa As Double
         Dim MnforHingeFormula As Double
@@ -31,11 +27,6 @@ Public Class HingeMoment
         ' With h=ro both circles become half discs, giving the half-ring centroid. For ro=2,
         ' ri=1: (6.283*0.849 - 1.571*0.424)/4.712 ≈ 0.990.
         YcHCirc = CalcIncompHalfCircleYc2(ro, ro, ri)
-        h = CalcH(ro, ri, AxialForce, Torque, pi, po, Sy)
-        Ao = CalcIncompHalfCircleA(h, ro)
-        Ai = CalcIncompHalfCircleA(h, ri)
-
-        YcAtH = CalcIncompHalfCircleYc2(h, ro, ri)
         Sa = CalcAvgYieldSa(ro, ri, pi, po, Sy, Torque)
         ' The next line uses the compressive (negative) average, so their difference is
         ' (SaPos-SaNeg) times half area times centroid.
@@ -116,7 +107,7 @@ Public Class HingeMoment
     Private Shared Function CalcH(ByVal ro As Double, ByVal ri As Double,
                            ByVal AxialForce As Double, ByVal Torque As Double,
                            ByVal pi As Double, ByVal po As Double, ByVal Sy As Double) As Double
-        Dim AreaConverged As Double
+        Dim TargetForce As Double
         Dim Fa As Double
         Dim YieldAxialForcePos As Double
         Dim YieldAxialForceNeg As Double
@@ -140,21 +131,21 @@ Public Class HingeMoment
             EstYieldAreaForce = Math.PI * (ro ^ 2 - ri ^ 2) * SaAtGivenPI * 0.999999
             YieldAxialForceNeg = Math.PI * (ro ^ 2 - ri ^ 2) * SaAtNegativeGivenPI * 0.999999
             If AxialForce > EstYieldAreaForce Then
-                AreaConverged = EstYieldAreaForce
+                TargetForce = EstYieldAreaForce
             ElseIf AxialForce < YieldAxialForceNeg Then
-                AreaConverged = YieldAxialForceNeg
+                TargetForce = YieldAxialForceNeg
             Else
-                AreaConverged = AxialForce
+                TargetForce = AxialForce
             End If
 
             h1 = ro
-            Fa = CalcFa(h1, ro, ri, Torque, pi, po, Sy) - AreaConverged
+            Fa = CalcFa(h1, ro, ri, Torque, pi, po, Sy) - TargetForce
             If Math.Abs(Fa) < 0.0001 Then
                 h3 = h1
                 GoTo ExitLine
             End If
             h2 = -ro
-            Fa = CalcFa(h2, ro, ri, Torque, pi, po, Sy) - AreaConverged
+            Fa = CalcFa(h2, ro, ri, Torque, pi, po, Sy) - TargetForce
             If Math.Abs(Fa) < 0.0001 Then
                 h3 = h2
                 GoTo ExitLine
@@ -163,7 +154,7 @@ Public Class HingeMoment
             ' absolute force units.
             Do While Math.Abs(Fa) > 0.0001
                 h3 = (h1 + h2) / 2
-                Fa = CalcFa(h3, ro, ri, Torque, pi, po, Sy) - AreaConverged
+                Fa = CalcFa(h3, ro, ri, Torque, pi, po, Sy) - TargetForce
                 If Fa > 0 Then
                     h2 = h3
                 ElseIf Fa < 0 Then
@@ -185,7 +176,6 @@ ExitLine:
     Private Shared Function CalcAvgYieldSa(ByVal ro As Double, ByVal ri As Double,
                                               ByVal pi As Double, ByVal po As Double,
                                               ByVal Sy As Double, ByVal Torque As Double) As Double
-        Dim SaDr As Double
         Dim rm As Double
         Dim im As Integer
         Dim jm As Double
@@ -199,11 +189,10 @@ ExitLine:
             rm = ri + (im - 1) * Dr
             jm = rm + Dr / 2
             km = jm + Dr / 2
-            SaDr = CalcAvgYieldSa + (CalcYieldSa(rm, ro, ri, pi, po, Sy, Torque) * rm +
+            CalcAvgYieldSa = CalcAvgYieldSa + (CalcYieldSa(rm, ro, ri, pi, po, Sy, Torque) * rm +
             4 * CalcYieldSa(jm, ro, ri, pi, po, Sy, Torque) * jm +
             CalcYieldSa(km, ro, ri, pi, po, Sy, Torque) * km) *
             Dr / 6
-            CalcAvgYieldSa = SaDr
         Next
 
         CalcAvgYieldSa = CalcAvgYieldSa * 2 / (ro ^ 2 - ri ^ 2)
@@ -221,15 +210,15 @@ ExitLine:
 
         Dim torqueStress As Double
         Dim InsideSqr As Double
-        Dim A1 As Double
+        Dim J As Double
         Dim C0 As Double
         Dim C1 As Double
 
         C0 = (pi * ri ^ 2 - po * ro ^ 2) / (ro ^ 2 - ri ^ 2)
         C1 = (pi - po) * ri ^ 2 * ro ^ 2 / (ro ^ 2 - ri ^ 2)
 
-        A1 = Math.PI / 2 * (ro ^ 4 - ri ^ 4)
-        torqueStress = Torque / A1 * r
+        J = Math.PI / 2 * (ro ^ 4 - ri ^ 4)
+        torqueStress = Torque / J * r
 
         InsideSqr = Sy ^ 2 - 3 * (torqueStress ^ 2 + (C1 / r ^ 2) ^ 2)
         ' Otherwise the result is Nothing, which reads as 0 for Double.
@@ -335,10 +324,8 @@ Public Class InstallerClass
         GetPaths()
         ' Shell runs RegAsm hidden (style 0), and the 1 converts to True so it waits for
         ' RegAsm to exit.
-        Dim i As Integer
-
         ' Register DLL
-        i = Shell("""" & RegAsmPath & """ /tlb """ & AssemblyPath & """", 0, 1)
+        Shell("""" & RegAsmPath & """ /tlb """ & AssemblyPath & """", 0, 1)
 
     End Sub
 
@@ -350,18 +337,18 @@ Public Class InstallerClass
 
         Dim Position As Integer
         Dim LastPosition As Integer
-        Dim TmpStr1 As String
-        Dim TmpStr2 As String
+        Dim SystemDir As String
+        Dim WindowsDir As String
 
-        TmpStr1 = System.Environment.SystemDirectory
-        Position = InStr(1, TmpStr1, "\")
+        SystemDir = System.Environment.SystemDirectory
+        Position = InStr(1, SystemDir, "\")
         Do While Not (Position = 0)
             LastPosition = Position + 1
-            Position = InStr(LastPosition, TmpStr1, "\")
+            Position = InStr(LastPosition, SystemDir, "\")
         Loop
-        TmpStr2 = Left(TmpStr1, LastPosition - 1)
+        WindowsDir = Left(SystemDir, LastPosition - 1)
 
-        RegAsmPath = TmpStr2 & "Microsoft.NET\Framework\v2.0.50727\RegAsm.exe"
+        RegAsmPath = WindowsDir & "Microsoft.NET\Framework\v2.0.50727\RegAsm.exe"
         asmbly = System.Reflection.Assembly.GetExecutingAssembly()
         AssemblyPath = asmbly.Location
 
@@ -375,9 +362,8 @@ Public Class InstallerClass
             MyBase.Uninstall(savedState)
 
             GetPaths()
-            Dim i As Integer
             ' Unregister DLL
-            i = Shell("""" & RegAsmPath & """ /unregister """ & AssemblyPath & """", 0, 1)
+            Shell("""" & RegAsmPath & """ /unregister """ & AssemblyPath & """", 0, 1)
         End If
     End Sub
 
