@@ -356,7 +356,6 @@ Public Class CTBendFatigue
         Dim RgApplied(5, mNodeCnt - 1) As Double           'Array of applied external loads
         Dim RnLateral(mNodeCnt - 1) As Double              'Reaction array used only to avoid pass-by-ref errors by the solver
         Dim Theta_Last(mNodeCnt - 1) As Double             'Theta at the Nth node from the last iteration
-        Dim Gamma_deg(mNodeCnt - 1) As Double              'Gamma at the Nth node returned from the solver
         Dim Spr(1, mNodeCnt - 1) As Double             'Axial (Element 0) and Circumferential (Element 1) springs.  [Nth spring element, Node]
         Dim dRStaticWts(mNodeCnt - 1) As Double            'Delta Reaction due to static node weight at fixed nodes
         Dim dRStaticNodeBuoy(mNodeCnt - 1) As Double       'Delta Force due to static node boyancy that's normal to the pipe axis
@@ -421,7 +420,6 @@ Public Class CTBendFatigue
                 ' Replaces mNodeTheta with the solver's array. Theta_Last still holds the previous
                 ' pass for the comparison below.
                 mNodeTheta = .Theta       '++ Return the Theta from .CalcFEA()
-                Gamma_deg = .Gamma        '++ Return the Gamma from .CalcFEA()
 
             End With
 
